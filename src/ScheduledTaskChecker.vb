@@ -239,7 +239,7 @@ Module ScheduledTaskChecker
     }
 
     Dim channelNames As New List(Of String) From {
-      StringDecoder.Decode(615662629), StringDecoder.Decode(615662644), StringDecoder.Decode(615663043), StringDecoder.Decode(615663061), StringDecoder.Decode(615663090), StringDecoder.Decode(615663015), StringDecoder.Decode(615663037)
+      StringDecoder.Decode(615662629), StringDecoder.Decode(615662644), StringDecoder.Decode(615663043), StringDecoder.Decode(615663061), StringDecoder.Decode(615663076), StringDecoder.Decode(615663090), StringDecoder.Decode(615663015), StringDecoder.Decode(615663037)
     }
 
     SupportHelpers.ShowUsage(StringDecoder.Decode(615663228), usageLines, log, channelNames, False)

@@ -1,0 +1,5 @@
+Module Program
+  Sub Main()
+    ScheduledTaskChecker.Run()
+  End Sub
+End Module

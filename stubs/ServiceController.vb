@@ -1,0 +1,28 @@
+' Stand-in for another computer's service control manager, which is not here: each service's status
+' is held by machine and service name, and the tests set it.
+Namespace Global.System.ServiceProcess
+  Public Enum ServiceControllerStatus
+    Stopped = 1
+    Running = 4
+    Paused = 7
+  End Enum
+
+  Public Class ServiceController
+    ' Statuses keyed by "machine\service".
+    Public Shared ReadOnly Statuses As New Dictionary(Of String, ServiceControllerStatus)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly key As String
+
+    Public Sub New(name As String, machineName As String)
+      key = machineName & "\" & name
+    End Sub
+
+    Public ReadOnly Property Status As ServiceControllerStatus
+      Get
+        If Not Statuses.ContainsKey(key) Then
+          Throw New InvalidOperationException("Cannot open service " & key & ".")
+        End If
+        Return Statuses(key)
+      End Get
+    End Property
+  End Class
+End Namespace
