@@ -18,10 +18,11 @@ Namespace Global.System.ServiceProcess
 
     Public ReadOnly Property Status As ServiceControllerStatus
       Get
-        If Not Statuses.ContainsKey(key) Then
+        Dim held As ServiceControllerStatus
+        If Not Statuses.TryGetValue(key, held) Then
           Throw New InvalidOperationException("Cannot open service " & key & ".")
         End If
-        Return Statuses(key)
+        Return held
       End Get
     End Property
   End Class
