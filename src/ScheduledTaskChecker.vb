@@ -94,10 +94,11 @@ Module ScheduledTaskChecker
     log.Write(StringDecoder.Decode(615662442), True)
     ' The service controller takes the bare machine name, so the prefix is removed. A service that
     ' is not running aborts the check before any scheduler connection is tried.
-    Dim service As New ServiceController(StringDecoder.Decode(615662365), computerName.Replace(StringDecoder.Decode(615664655), String.Empty))
-    If service.Status <> ServiceControllerStatus.Running Then
-      Throw New ApplicationException(String.Format(StringDecoder.Decode(615662386), service.Status.ToString()))
-    End If
+    Using service As New ServiceController(StringDecoder.Decode(615662365), computerName.Replace(StringDecoder.Decode(615664655), String.Empty))
+      If service.Status <> ServiceControllerStatus.Running Then
+        Throw New ApplicationException(String.Format(StringDecoder.Decode(615662386), service.Status.ToString()))
+      End If
+    End Using
     log.Write(StringDecoder.Decode(615662828), True)
   End Sub
 

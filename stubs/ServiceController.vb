@@ -1,5 +1,6 @@
 ' Stand-in for another computer's service control manager, which is not here: each service's status
-' is held by machine and service name, and the tests set it.
+' is held by machine and service name, and the tests set it. A controller holds a handle to the
+' manager from its creation until Dispose.
 Namespace Global.System.ServiceProcess
   Public Enum ServiceControllerStatus
     Stopped = 1
@@ -8,12 +9,20 @@ Namespace Global.System.ServiceProcess
   End Enum
 
   Public Class ServiceController
+    Implements IDisposable
     ' Statuses keyed by "machine\service".
     Public Shared ReadOnly Statuses As New Dictionary(Of String, ServiceControllerStatus)(StringComparer.OrdinalIgnoreCase)
+    ' Controllers created and not yet disposed.
+    Public Shared OpenHandles As Integer
     Private ReadOnly key As String
 
     Public Sub New(name As String, machineName As String)
       key = machineName & "\" & name
+      OpenHandles += 1
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+      OpenHandles -= 1
     End Sub
 
     Public ReadOnly Property Status As ServiceControllerStatus

@@ -94,6 +94,7 @@ Public Class ScheduledTaskCheckerTests
     Assert.Equal(8, ChannelValues(Check(RemoteComputer, "\Remote\Sync")).Count)
     ServiceController.Statuses(ServiceKey) = ServiceControllerStatus.Stopped
     AssertError(Check(RemoteComputer, "\Remote\Sync"))
+    Assert.Equal(0, ServiceController.OpenHandles)
   End Sub
 
   <Fact>
