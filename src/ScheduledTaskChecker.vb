@@ -37,7 +37,7 @@ Module ScheduledTaskChecker
   End Sub
 
   Private Sub ParseArguments()
-    Dim args As ReadOnlyCollection(Of String) = AppInfo.Application.CommandLineArgs
+    Dim args As ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
 
     If args Is Nothing Then
       ShowUsage()
