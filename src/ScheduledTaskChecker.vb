@@ -228,7 +228,7 @@ Module ScheduledTaskChecker
   ''' </summary>
   Private Function ToUnsigned(ByVal value As Int32) As Int64
     If value < 0 Then
-      Return CLng(value + 4294967296)
+      Return value + 4294967296
     Else
       Return value
     End If
